@@ -3,7 +3,7 @@
 Imports Mono.Data.Sqlite
 
 Public Class Recordset
-    Friend Names As New List(Of String)
+    Friend Names As List(Of String)
     Friend Rows As List(Of Object())
     Friend Position As Integer
 
@@ -14,22 +14,18 @@ Public Class Recordset
     End Property
 
     Public Sub Open(ByVal source As String, ByVal activeConnection As Connection, Optional ByVal cursorType As CursorTypeEnum = CursorTypeEnum.adOpenDynamic, Optional ByVal lockType As LockTypeEnum = LockTypeEnum.adLockUnspecified)
-        Dim names As New List(Of String)
-        Dim rows As New List(Of Object())
-        Me.Rows = Nothing
+        Rows = Nothing
+        Dim read As New List(Of Object())
         Using cmd As SqliteCommand = activeConnection.Command(source), reader As SqliteDataReader = cmd.ExecuteReader()
-            For i As Integer = 0 To reader.FieldCount - 1
-                names.Add(reader.GetName(i))
-            Next
+            Names = Enumerable.Range(0, reader.FieldCount).Select(AddressOf reader.GetName).ToList()
             While reader.Read()
                 Dim row(reader.FieldCount - 1) As Object
                 reader.GetValues(row)
-                rows.Add(row)
+                read.Add(row)
             End While
         End Using
-        Me.Names = names
-        Me.Rows = rows
         Position = 0
+        Rows = read
     End Sub
 
     Public Sub Close()
