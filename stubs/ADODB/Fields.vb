@@ -49,7 +49,7 @@ Public Class Field
 
     Public ReadOnly Property Value As Object
         Get
-            If owner.BOF OrElse owner.EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If owner.BOF OrElse owner.EOF Then Throw New InvalidOperationException(Recordset.NoCurrentRecord)
             Return owner.Rows(owner.Position)(index)
         End Get
     End Property

@@ -6,6 +6,7 @@ Public Class Recordset
     Friend Names As List(Of String)
     Friend Rows As List(Of Object())
     Friend Position As Integer
+    Friend Const NoCurrentRecord As String = "Either BOF or EOF is True, or the current record has been deleted."
 
     Public ReadOnly Property State As Integer
         Get
@@ -55,7 +56,7 @@ Public Class Recordset
     End Sub
 
     Public Sub MoveNext()
-        If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+        If EOF Then Throw New InvalidOperationException(NoCurrentRecord)
         Position += 1
     End Sub
 
