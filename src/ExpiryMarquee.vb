@@ -1823,8 +1823,6 @@ SkipOutstanding:
         On Error Resume Next
         Timer1.Enabled = False
         Timer2.Enabled = False
-        Timer3.Enabled = False
-        StopActiveScroll()
 
         BindMarqueeToCurrentControl()
         ' Timer1's interval was set from scrolltime, so the next rebuild comes that many minutes

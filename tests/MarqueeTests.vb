@@ -6,8 +6,10 @@ Public Class MarqueeTests
     Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Double) As Boolean
         Dim deadline As Date = Date.Now.AddSeconds(seconds)
         While Not condition() AndAlso Date.Now < deadline
+            ' Pumped about as often as a message loop would, so calls posted from the timers run
+            ' before a fast background run completes, as they do under Application.Run.
             Application.DoEvents()
-            Threading.Thread.Sleep(20)
+            Threading.Thread.Sleep(1)
         End While
         Return condition()
     End Function
@@ -155,6 +157,33 @@ Public Class MarqueeTests
             Assert.True(WaitFor(Function() box.Text.StartsWith(" || Paracetamol Batch :B1"), 10))
             Assert.True(states.First())
             Assert.False(states.Last())
+            marquee.ProcessClose()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProcessStartBuildsTheMissingFileShowsItAndLeavesTimer1OnAtScrolltime()
+        Dim db As New TestDb(1)
+        AddNearExpiryStock(db)
+        Dim marquee As New ExpiryMarquee
+        IO.File.Delete(jkpath)
+        Dim states As New List(Of Boolean)
+        AddHandler marquee.WorkStateChanged, Sub(busy, percent, status) states.Add(busy)
+        Dim timer1 As Timers.Timer = GetType(ExpiryMarquee).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(marquee)
+        Using form As New Form, box As New RichTextBox
+            form.Controls.Add(box)
+            form.Show()
+            marquee.Main(db.ConnectionString, "Programmer")
+            marquee.RefreshMarquee(box, False)
+
+            marquee.ProcessStart()
+
+            Assert.True(WaitFor(Function() box.Text.StartsWith(" || Paracetamol Batch :B1"), 8))
+            ' Timer2 ticks 2 s after the run and hands over to Timer1.
+            WaitFor(Function() False, 3)
+            Assert.False(states.Last())
+            Assert.True(timer1.Enabled)
+            Assert.Equal(5 * 60000.0, timer1.Interval)
             marquee.ProcessClose()
         End Using
     End Sub
