@@ -15,7 +15,7 @@ Public Class MarqueeTests
     End Function
 
     Private Shared Sub AddNearExpiryStock(ByVal db As TestDb)
-        db.Run("INSERT INTO product VALUES (1, 'Paracetamol', 3, 10), (2, 'Syrup', 3, 1)")
+        db.Run("INSERT INTO product VALUES (1, 'Paracetamol', 13, 10), (2, 'Syrup', 13, 1)")
         db.Run("INSERT INTO stock (pno1, pno2, batchno, expdate, quantity) VALUES (1, 1, 'B1', ?, 12), (2, 1, 'S9', ?, 30)", TestDb.Day(20), TestDb.Day(200))
     End Sub
 
@@ -32,7 +32,7 @@ Public Class MarqueeTests
     Public Sub SalesOutstandingListsDebitBalancesWithTheirDistrict()
         Dim db As New TestDb(2)
         db.Run("INSERT INTO district VALUES (1, 'Nagpur'), (2, 'Wardha')")
-        db.Run("INSERT INTO party (pcode, pname, accounttype, partydistrict, dropening, cropening) VALUES (1, 'Asha Medicals', 1, 1, 1000, 0), (2, 'Zero Stores', 1, 2, 0, 0)")
+        db.Run("INSERT INTO party (pcode, pname, accounttype, partydistrict, dropening, cropening) VALUES (1, 'Asha Medicals', 1, 1, 1000, 0), (12, 'Zero Stores', 1, 2, 0, 0)")
         db.Run("INSERT INTO sale (invno, invdate, pcode, gross) VALUES (1, ?, 1, 500)", TestDb.Day(-1))
         db.Run("INSERT INTO [money] VALUES (1, ?)", TestDb.Day(-1))
         db.Run("INSERT INTO moneydetail VALUES (1, 1, 300, 0)")
@@ -46,8 +46,8 @@ Public Class MarqueeTests
     <Fact>
     Public Sub PurchaseOutstandingListsUnpaidBillsDueWithinTheWindow()
         Dim db As New TestDb(3)
-        db.Run("INSERT INTO party (pcode, pname, accounttype) VALUES (3, 'Sun Remedies', 2)")
-        db.Run("INSERT INTO purchase (sno, invno, invdate, duedate, pcode, invamt, paid) VALUES (1, 'INV-77', ?, ?, 3, 5000, 2000), (2, 'INV-78', ?, ?, 3, 100, 100)",
+        db.Run("INSERT INTO party (pcode, pname, accounttype) VALUES (13, 'Sun Remedies', 2)")
+        db.Run("INSERT INTO purchase (sno, invno, invdate, duedate, pcode, invamt, paid) VALUES (1, 'INV-77', ?, ?, 13, 5000, 2000), (2, 'INV-78', ?, ?, 13, 100, 100)",
                TestDb.Day(-20), TestDb.Day(10), TestDb.Day(-20), TestDb.Day(5))
 
         Dim text As String = db.Build(New ExpiryMarquee)
@@ -59,12 +59,12 @@ Public Class MarqueeTests
     <Fact>
     Public Sub ShortListShowsProductsSoldTodayWithNoStockLeft()
         Dim db As New TestDb(4)
-        db.Run("INSERT INTO party (pcode, pname, accounttype) VALUES (3, 'Sun Remedies', 2)")
-        db.Run("INSERT INTO product VALUES (1, 'Paracetamol', 3, 10), (3, 'Vitamin C', 3, 10)")
+        db.Run("INSERT INTO party (pcode, pname, accounttype) VALUES (13, 'Sun Remedies', 2)")
+        db.Run("INSERT INTO product VALUES (1, 'Paracetamol', 13, 10), (3, 'Vitamin C', 13, 10)")
         db.Run("INSERT INTO stock VALUES (1, 1, 'B1', ?, 12, 0, 30, 25, 20, '', 0), (3, 1, 'V1', ?, 0, 0, 90, 80, 65, '5+1', 1.5)", TestDb.Day(300), TestDb.Day(300))
         db.Run("INSERT INTO sale (invno, invdate, pcode, gross) VALUES (2, ?, 1, 800)", TestDb.Day(0))
         db.Run("INSERT INTO saledetail (invno, pno1, quantity) VALUES (2, 3, 10), (2, 1, 2)")
-        db.Run("INSERT INTO purchase (sno, type, sdate, pcode) VALUES (1, 'P', ?, 3)", TestDb.Day(-20))
+        db.Run("INSERT INTO purchase (sno, type, sdate, pcode) VALUES (1, 'P', ?, 13)", TestDb.Day(-20))
         db.Run("INSERT INTO purchasedetail (sno, pno1) VALUES (1, 3)")
 
         Dim text As String = db.Build(New ExpiryMarquee)
