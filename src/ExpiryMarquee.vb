@@ -1346,11 +1346,11 @@ SkipOutstanding:
                             If rsOpST.State = 1 AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
                                 OpStk = CDbl(rsOpST.Fields("stockqty").Value)
                                 useQtyFreeSuccess = True
-                            Else
+                            ElseIf rsOpST.State <> 1 Then
                                 Err.Clear()
-                                ' Any miss here, including a null sum for a product with no stock
-                                ' rows, turns off quantityfree for the rest of this run, so later
-                                ' products use quantity only.
+                                ' A failed query turns off quantityfree for the rest of this run, so
+                                ' later products use quantity only. A null sum for a product with no
+                                ' stock rows leaves it on and goes to the last resort below.
                                 useQuantityFreeAtStock = False
                             End If
 
@@ -1754,8 +1754,11 @@ SkipOutstanding:
             Dim CONa As New ADODB.Connection
             CONa.ConnectionString = jkconStr
             CONa.Open()
-            CONa.Execute("update parameter set scrolldata=" + scroll_Opt.ToString)
-            CONa.Close()
+            Try
+                CONa.Execute("update parameter set scrolldata=" + scroll_Opt.ToString)
+            Finally
+                CONa.Close()
+            End Try
         Catch
 
         End Try

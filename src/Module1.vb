@@ -277,12 +277,13 @@ Module Module1
         Dim typt As Long
         ' acc is an Integer, so it goes into the SQL text as digits only.
         rs19.Open("select * from party where pcode =" & acc, JKcon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        If rs19.State <> ADODB.ObjectStateEnum.adStateOpen Then Return 0
+        If rs19.State <> ADODB.ObjectStateEnum.adStateOpen Then JKcon.Close() : Return 0
         ' An account code with no party row yields 0 rather than an error.
         If rs19.EOF Then
             If rs19.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rs19.Close()
             End If
+            JKcon.Close()
             Return 0
         End If
         typt = GetNumericFieldValue(rs19, "accounttype")
@@ -298,7 +299,7 @@ Module Module1
             rs19.Close()
         End If
         rstemp.Open("select * from Company", JKcon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        If rstemp.State <> ADODB.ObjectStateEnum.adStateOpen Then Return 0
+        If rstemp.State <> ADODB.ObjectStateEnum.adStateOpen Then JKcon.Close() : Return 0
         ' The year start comes from yearfrom on the first Company row. The 1 April fallback is
         ' used only when that field is missing, Null or not a date.
         ypp2 = GetFinancialYearStart(rstemp, cdtt)
@@ -319,6 +320,7 @@ Module Module1
         ' the opening balance is returned, plus the stock value when acc is 4.
         If ypp2 >= cdtt Then
             jkbalance = byear
+            JKcon.Close()
             Return (jkbalance)
         End If
         ' Invoice and note totals are counted only for account types 1 and 2. Other accounts get
@@ -391,13 +393,13 @@ Module Module1
             If Not IsDBNull(rs15.Fields("puractot").Value) Then
                 pym6 = VB.Format(rs15.Fields("puractot").Value, "#########0.00")
             End If
-            rs15 = Nothing
+            rs15.Close()
             rs15.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(ypp2, 4, 2) & "-" & Mid(ypp2, 1, 2) & "-" & Mid(ypp2, 7, 4) & "# and #" & Mid(ypp, 4, 2) & "-" & Mid(ypp, 1, 2) & "-" & Mid(ypp, 7, 4) & "# ", JKcon, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockUnspecified)
             If Not IsDBNull(rs15.Fields("puractot").Value) Then
                 If rs15.Fields("puractot").Value > 0 Then
-                    pym6 = VB.Format(rs15.Fields("puractot").Value, "#########0.00")
+                    pym6 = pym6 + VB.Format(rs15.Fields("puractot").Value, "#########0.00")
                 Else
-                    pym6 = VB.Format(rs15.Fields("puractot").Value * -1, "#########0.00")
+                    pym6 = pym6 + VB.Format(rs15.Fields("puractot").Value * -1, "#########0.00")
                 End If
             End If
 
@@ -564,7 +566,7 @@ Module Module1
         If rstemp.State = ADODB.ObjectStateEnum.adStateOpen Then
             rstemp.Close()
         End If
-        ' The connection is owned by this call and is closed on the normal path before returning.
+        ' The connection is owned by this call and is closed before each return.
         If Not JKcon Is Nothing Then
             If JKcon.State = ADODB.ObjectStateEnum.adStateOpen Then
                 JKcon.Close() : End If : End If
@@ -635,10 +637,9 @@ Module Module1
         ' The year start is read through G_Con, while the stock queries use the Con passed in.
         rsCompany.Open(Sql, G_Con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ypp2 = GetFinancialYearStart(rsCompany, cdtt)
-        ' The transaction range starts one day before the financial year start. With a year start
-        ' of 1 Apr 2024 and cdtt of 10 Apr 2024, the range is 31 Mar 2024 to 9 Apr 2024, both ends
-        ' inclusive.
-        ypp2 = ypp2.AddDays(-1)
+        ' The transaction range starts on the financial year start, since the opening quantity
+        ' already holds the year before. With a year start of 1 Apr 2024 and cdtt of 10 Apr 2024,
+        ' the range is 1 Apr 2024 to 9 Apr 2024, both ends inclusive.
         rsCompany.Close()
 
         If Gname = "" Then
@@ -657,9 +658,9 @@ Module Module1
         End If
         Rs1.Close()
 
-        ' This exits only when cdtt is before the year start. With a year start of 1 Apr 2024, a
-        ' cdtt of 31 Mar 2024 gives 30 Mar < 31 Mar and returns the opening quantity alone. A cdtt
-        ' of 1 Apr 2024 still runs the queries over the single day 31 Mar.
+        ' This exits when cdtt is on or before the year start. With a year start of 1 Apr 2024, a
+        ' cdtt of 1 Apr 2024 gives 31 Mar < 1 Apr and returns the opening quantity alone. A cdtt
+        ' of 2 Apr 2024 runs the queries over the single day 1 Apr.
         If ypp22 < ypp2 Then
             ReturnOpeningStock = supl
             Exit Function
@@ -771,6 +772,7 @@ Module Module1
         Else
             DecimalUpto24Num = VB.Format(target, "########0.00")
         End If
+        Rstemp.Close()
         Return DecimalUpto24Num
     End Function
 

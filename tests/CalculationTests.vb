@@ -14,9 +14,14 @@ Public Class CalculationTests
 
     <Fact>
     Public Sub ReturnBalanceAddsOpeningSalesNotesAndVouchersUpToTheDayBefore()
-        LedgerDb().OpenGlobalConnection()
+        Dim db As TestDb = LedgerDb()
+        db.Run("INSERT INTO party (pcode, pname, accounttype) VALUES (6, 'Purchase Return', 0)")
+        db.Run("INSERT INTO debit (creditno, creditdate, amount, lessdiscount, postinginaccount) VALUES (2, ?, 400, 40, 1)", TestDb.Day(-3))
+        db.Run("INSERT INTO purchase (sno, sdate, otheradj) VALUES (1, ?, -25)", TestDb.Day(-4))
+        db.OpenGlobalConnection()
 
         Assert.Equal(800.0 + 500 - 100 + 50 + 70 - 20 - 300, ReturnBalance(1, Date.Today))
+        Assert.Equal(-(400.0 - 40 + 25), ReturnBalance(6, Date.Today))
     End Sub
 
     <Fact>
@@ -33,8 +38,8 @@ Public Class CalculationTests
         db.Run("INSERT INTO prodstockopening VALUES (1, 'A1', 'Main', 10, 2, 0), (1, '7', 'Back', 3, 0, 0), (1, 'B''2', 'Back', 5, 0, 0), (2, 'A1', 'Main', 50, 0, 0)")
         db.Run("INSERT INTO purchase (sno, sdate) VALUES (1, ?)", TestDb.Day(-10))
         db.Run("INSERT INTO purchasedetail VALUES (1, 1, 'A1', 'Main', 20, 0, 0)")
-        db.Run("INSERT INTO sale (invno, invdate) VALUES (1, ?)", TestDb.Day(-5))
-        db.Run("INSERT INTO saledetail VALUES (1, 1, 'A1', 'Main', 4, 1, 0), (1, 1, '7', 'Back', 1, 0, 0)")
+        db.Run("INSERT INTO sale (invno, invdate) VALUES (1, ?), (2, ?)", TestDb.Day(-5), TestDb.Day(-61))
+        db.Run("INSERT INTO saledetail VALUES (1, 1, 'A1', 'Main', 4, 1, 0), (1, 1, '7', 'Back', 1, 0, 0), (2, 1, 'A1', 'Main', 9, 0, 0)")
         Dim con As ADODB.Connection = db.OpenGlobalConnection()
 
         Assert.Equal(12.0 + 3 + 5 + 20 - 5 - 1, ReturnOpeningStock(1, Date.Today, con))
