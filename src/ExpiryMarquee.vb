@@ -7,7 +7,7 @@ Imports System.Globalization
 Imports System.Text
 Imports System.Windows.Forms
 ''' <summary>
-''' Builds the marquee text on a BackgroundWorker, writes it to jkpath and shows it in jkWebBrowser
+''' Builds the marquee text on a BackgroundWorker, writes it to jkpath and shows it in jkRichTextBox
 ''' through ClstextboxScrollerjk. Timer3 starts a build, Timer2 binds the result and arms Timer1,
 ''' and Timer1 triggers the periodic rebuild.
 ''' </summary>
@@ -45,18 +45,18 @@ Public Class ExpiryMarquee
         End If
     End Sub
 
-    ' Updates jkWebBrowser text to show progress before/while generating the scroll content
+    ' Updates jkRichTextBox text to show progress before/while generating the scroll content
     Private Sub UpdateProgressPreview(statusText As String)
-        If Not IsRichTextBoxAvailable(jkWebBrowser) Then Return
-        If jkWebBrowser.InvokeRequired Then
+        If Not IsRichTextBoxAvailable(jkRichTextBox) Then Return
+        If jkRichTextBox.InvokeRequired Then
             ' Re-enters on the UI thread; the box is only touched there.
-            jkWebBrowser.BeginInvoke(New Action(Of String)(AddressOf UpdateProgressPreview), statusText)
+            jkRichTextBox.BeginInvoke(New Action(Of String)(AddressOf UpdateProgressPreview), statusText)
             Return
         End If
 
-        jkWebBrowser.Clear()
-        jkWebBrowser.Text = statusText
-        jkWebBrowser.Refresh()
+        jkRichTextBox.Clear()
+        jkRichTextBox.Text = statusText
+        jkRichTextBox.Refresh()
     End Sub
 
     Private Sub ReportWorkerProgress(progressPercent As Integer, statusText As String)
@@ -246,11 +246,11 @@ Public Class ExpiryMarquee
 
             While Not rs.EOF
                 If rs.State = 1 AndAlso Not IsDBNull(rs.Fields("pno1").Value) AndAlso Not IsDBNull(rs.Fields("stockqty").Value) Then
-                    Dim statusText As String = CStr(rs.Fields("pno1").Value).Trim()
+                    Dim pno1Key As String = CStr(rs.Fields("pno1").Value).Trim()
                     Dim qtyValue As Double = CDbl(rs.Fields("stockqty").Value)
-                    If Not result.ContainsKey(statusText) Then
+                    If Not result.ContainsKey(pno1Key) Then
 
-                        result.Add(statusText, qtyValue)
+                        result.Add(pno1Key, qtyValue)
 
                     End If
                 End If
@@ -321,9 +321,9 @@ Public Class ExpiryMarquee
     Private Sub StopActiveScroll()
         ' Off the UI thread, the stop is posted to it and this call returns before the timers are
         ' disabled.
-        If IsRichTextBoxAvailable(jkWebBrowser) AndAlso jkWebBrowser.InvokeRequired Then
+        If IsRichTextBoxAvailable(jkRichTextBox) AndAlso jkRichTextBox.InvokeRequired Then
             Try
-                jkWebBrowser.BeginInvoke(New MethodInvoker(AddressOf StopActiveScroll))
+                jkRichTextBox.BeginInvoke(New MethodInvoker(AddressOf StopActiveScroll))
             Catch
             End Try
             Return
@@ -355,10 +355,10 @@ Public Class ExpiryMarquee
     Private Sub BindMarqueeToCurrentControl()
         ' With neither in-memory text nor the file, this returns after creating the new scroller
         ' and leaves the box as it is.
-        If Not IsRichTextBoxAvailable(jkWebBrowser) Then Return
-        If jkWebBrowser.InvokeRequired Then
+        If Not IsRichTextBoxAvailable(jkRichTextBox) Then Return
+        If jkRichTextBox.InvokeRequired Then
             Try
-                jkWebBrowser.BeginInvoke(New MethodInvoker(AddressOf BindMarqueeToCurrentControl))
+                jkRichTextBox.BeginInvoke(New MethodInvoker(AddressOf BindMarqueeToCurrentControl))
             Catch
             End Try
             Return
@@ -373,8 +373,8 @@ Public Class ExpiryMarquee
         scClass = New ClstextboxScrollerjk()
 
         ' Initialize text box properly (BEFORE scrolling starts)
-        jkWebBrowser.ScrollBars = RichTextBoxScrollBars.None
-        jkWebBrowser.WordWrap = False
+        jkRichTextBox.ScrollBars = RichTextBoxScrollBars.None
+        jkRichTextBox.WordWrap = False
 
         ' Check if we have content to display
         If currentMarqueeText = "" AndAlso Not IO.File.Exists(jkpath) Then
@@ -383,22 +383,22 @@ Public Class ExpiryMarquee
         End If
 
         ' Clear the text box before adding new content
-        jkWebBrowser.Clear()
+        jkRichTextBox.Clear()
         ' Selection and caret are reset so the loaded text starts from the top.
-        jkWebBrowser.SelectionStart = 0
-        jkWebBrowser.SelectionLength = 0
-        jkWebBrowser.ScrollToCaret()
+        jkRichTextBox.SelectionStart = 0
+        jkRichTextBox.SelectionLength = 0
+        jkRichTextBox.ScrollToCaret()
 
         ' Load text from current marquee content (safely handle empty string)
         If currentMarqueeText <> "" Then
-            jkWebBrowser.Text = currentMarqueeText
+            jkRichTextBox.Text = currentMarqueeText
         Else
             ' Fallback: Load from file if content equals empty
-            jkWebBrowser.LoadFile(jkpath, RichTextBoxStreamType.PlainText)
+            jkRichTextBox.LoadFile(jkpath, RichTextBoxStreamType.PlainText)
         End If
 
         ' Start scrolling AFTER content is ready
-        scClass.Main(jkWebBrowser)
+        scClass.Main(jkRichTextBox)
     End Sub
 
     Public Sub New()
@@ -539,14 +539,14 @@ Public Class ExpiryMarquee
     ''' Binds existing content at once when idle. During a run, only the box is stored, and the new
     ''' text is bound when the run completes.
     ''' </summary>
-    Public Sub RefreshMarquee(ByRef WebBrowser1 As RichTextBox, Optional queueIfBusy As Boolean = False)
+    Public Sub RefreshMarquee(ByRef RichTextBox1 As RichTextBox, Optional queueIfBusy As Boolean = False)
         EnsureBackgroundWorker()
         EnsureScroller()
-        If Not IsRichTextBoxAvailable(WebBrowser1) Then Return
+        If Not IsRichTextBoxAvailable(RichTextBox1) Then Return
 
-        jkWebBrowser = WebBrowser1
-        WebBrowser1.ScrollBars = RichTextBoxScrollBars.None
-        WebBrowser1.WordWrap = False
+        jkRichTextBox = RichTextBox1
+        RichTextBox1.ScrollBars = RichTextBoxScrollBars.None
+        RichTextBox1.WordWrap = False
 
         If Not backgroundWorker1.IsBusy Then
             BindMarqueeToCurrentControl()
@@ -1085,7 +1085,7 @@ SkipOutstanding:
         Dim supplierByProduct As New Dictionary(Of String, String)()
         Dim mrpByProduct As New Dictionary(Of String, String)()
         Dim rs5 As New ADODB.Recordset
-        Dim companyCodeRemainder As String
+        Dim companyCodeFilter As String
 
         G_Con = New ADODB.Connection
         G_Con.ConnectionString = jkconStr
@@ -1250,16 +1250,16 @@ SkipOutstanding:
             ' has filter 42, and a stock key of "42" is stored under "0042". Keys without a match
             ' are stored as they are.
             For Each qtyEntry As KeyValuePair(Of String, Double) In preloadedQty
-                Dim stockFilterQty As String = qtyEntry.Key
-                For Each statusEntry As KeyValuePair(Of String, String) In productRawValues
-                    If statusEntry.Value = stockFilterQty Then
-                        stockFilterQty = statusEntry.Key
+                Dim productKey As String = qtyEntry.Key
+                For Each productEntry As KeyValuePair(Of String, String) In productRawValues
+                    If productEntry.Value = productKey Then
+                        productKey = productEntry.Key
                         Exit For
                     End If
                 Next
 
-                If Not qtyCache.ContainsKey(stockFilterQty) Then
-                    qtyCache.Add(stockFilterQty, qtyEntry.Value)
+                If Not qtyCache.ContainsKey(productKey) Then
+                    qtyCache.Add(productKey, qtyEntry.Value)
                 End If
             Next
 
@@ -1331,7 +1331,7 @@ SkipOutstanding:
                         OpStk = 0
 
                         Dim qtyQuery As String = ""
-                        Dim useQtyFreeSuccess As Boolean = False
+                        Dim stockQtyFound As Boolean = False
 
                         If useQuantityFreeAtStock Then
                             qtyQuery = "select sum(quantity + quantityfree) as stockqty from stock where pno1 = " & stockFilterBase
@@ -1345,7 +1345,7 @@ SkipOutstanding:
 
                             If rsOpST.State = 1 AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
                                 OpStk = CDbl(rsOpST.Fields("stockqty").Value)
-                                useQtyFreeSuccess = True
+                                stockQtyFound = True
                             ElseIf rsOpST.State <> 1 Then
                                 Err.Clear()
                                 ' A failed query turns off quantityfree for the rest of this run, so
@@ -1357,7 +1357,7 @@ SkipOutstanding:
                             If rsOpST.State = 1 Then rsOpST.Close()
                         End If
 
-                        If Not useQtyFreeSuccess Then
+                        If Not stockQtyFound Then
                             If useQuantityFreeAtStock = False Then
                                 qtyQuery = "select sum(quantity) as stockqty from stock where pno1 = " & stockFilterBase
                                 If Not TryOpenRecordset(rsOpST, qtyQuery) AndAlso Not String.IsNullOrWhiteSpace(stockFilterNumeric) AndAlso Not String.IsNullOrWhiteSpace(stockFilterText) Then
@@ -1367,16 +1367,16 @@ SkipOutstanding:
 
                                 If rsOpST.State = 1 AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
                                     OpStk = CDbl(rsOpST.Fields("stockqty").Value)
-                                    useQtyFreeSuccess = True
+                                    stockQtyFound = True
                                 Else
                                     Err.Clear()
-                                    useQtyFreeSuccess = False
+                                    stockQtyFound = False
                                 End If
 
                                 If rsOpST.State = 1 Then rsOpST.Close()
                             End If
 
-                            If Not useQtyFreeSuccess Then
+                            If Not stockQtyFound Then
                                 If Not String.IsNullOrWhiteSpace(stockFilterNumeric) Then
                                     Dim parsedFilterValue As Double
                                     If Double.TryParse(stockFilterNumeric, NumberStyles.Any, CultureInfo.InvariantCulture, parsedFilterValue) Then
@@ -1412,25 +1412,25 @@ SkipOutstanding:
                         k = k & RTrim(rs.Fields("pname").Value)
 
                         If Not IsDBNull(rs.Fields("company").Value) Then
-                            companyCodeRemainder = BuildQueryFilter(rs.Fields("company").Value)
+                            companyCodeFilter = BuildQueryFilter(rs.Fields("company").Value)
                             Dim compName As String = ""
 
                             ' Company names are cached per filter value, empty names included, so
                             ' a missing party is looked up only once.
-                            If companyNameByCode.ContainsKey(companyCodeRemainder) Then
-                                compName = companyNameByCode(companyCodeRemainder)
+                            If companyNameByCode.ContainsKey(companyCodeFilter) Then
+                                compName = companyNameByCode(companyCodeFilter)
                             Else
                                 If rs1.State = 1 Then rs1.Close()  ' close any pending recordset before reuse
-                                If Not String.IsNullOrWhiteSpace(companyCodeRemainder) Then
-                                    rs1.Open("select pname from party where pcode = " & companyCodeRemainder, G_Con, ADODB.CursorTypeEnum.adOpenDynamic)
+                                If Not String.IsNullOrWhiteSpace(companyCodeFilter) Then
+                                    rs1.Open("select pname from party where pcode = " & companyCodeFilter, G_Con, ADODB.CursorTypeEnum.adOpenDynamic)
                                     If Not IsDBNull(rs1.Fields("pname").Value) Then
                                         compName = rs1.Fields("pname").Value
                                     End If
                                     If rs1.State = 1 Then rs1.Close()
                                 End If
 
-                                If Not companyNameByCode.ContainsKey(companyCodeRemainder) Then
-                                    companyNameByCode.Add(companyCodeRemainder, compName)
+                                If Not companyNameByCode.ContainsKey(companyCodeFilter) Then
+                                    companyNameByCode.Add(companyCodeFilter, compName)
                                 End If
                             End If
 

@@ -9,7 +9,7 @@ Module Module1
     Public G_Con As ADODB.Connection
     Public jkconStr As String
 
-    Public jkWebBrowser As System.Windows.Forms.RichTextBox
+    Public jkRichTextBox As System.Windows.Forms.RichTextBox
     Public jkpath As String
     Public jkLoginOperator As String
     Public ActiveExpiryMarquee As ExpiryMarquee
@@ -147,13 +147,13 @@ Module Module1
     ''' Returns a newly opened connection, or Nothing when jkconStr is empty or the open fails. The
     ''' caller must close what it gets.
     ''' </summary>
-    Private Function EnsureMarqueeConnection() As ADODB.Connection
+    Private Function OpenMarqueeConnection() As ADODB.Connection
         ' Resume Next turns an exception from Open into a closed connection, which the state check
         ' below then reports as Nothing.
         On Error Resume Next
 
         If jkconStr = "" Then
-            EnsureMarqueeConnection = Nothing
+            OpenMarqueeConnection = Nothing
             Exit Function
         End If
 
@@ -161,11 +161,11 @@ Module Module1
         Con.ConnectionString = jkconStr
         Con.Open()
         If Con.State <> ADODB.ObjectStateEnum.adStateOpen Then
-            EnsureMarqueeConnection = Nothing
+            OpenMarqueeConnection = Nothing
             Exit Function
         End If
 
-        EnsureMarqueeConnection = Con
+        OpenMarqueeConnection = Con
     End Function
 
     ''' <summary>
@@ -272,7 +272,7 @@ Module Module1
         mtot12 = 0
         ' Each call opens its own connection from jkconStr rather than using G_Con. It returns 0
         ' when no connection can be made.
-        JKcon = EnsureMarqueeConnection()
+        JKcon = OpenMarqueeConnection()
         If JKcon Is Nothing Then Return 0
         Dim typt As Long
         ' acc is an Integer, so it goes into the SQL text as digits only.
