@@ -193,7 +193,7 @@ Public Class ExpiryMarquee
         If rs Is Nothing Then Return False
 
         On Error Resume Next
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         Err.Clear()
 
         rs.Open(sqlText, G_Con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -241,11 +241,11 @@ Public Class ExpiryMarquee
 
         Try
             rs.Open(sqlText, con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-            If rs.State <> 1 Then Return result
+            If rs.State <> ADODB.ObjectStateEnum.adStateOpen Then Return result
             If Not rs.EOF Then rs.MoveFirst()
 
             While Not rs.EOF
-                If rs.State = 1 AndAlso Not IsDBNull(rs.Fields("pno1").Value) AndAlso Not IsDBNull(rs.Fields("stockqty").Value) Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not IsDBNull(rs.Fields("pno1").Value) AndAlso Not IsDBNull(rs.Fields("stockqty").Value) Then
                     Dim pno1Key As String = CStr(rs.Fields("pno1").Value).Trim()
                     Dim qtyValue As Double = CDbl(rs.Fields("stockqty").Value)
                     If Not result.ContainsKey(pno1Key) Then
@@ -258,7 +258,7 @@ Public Class ExpiryMarquee
             End While
         Catch
         Finally
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         End Try
 
         Return result
@@ -294,7 +294,7 @@ Public Class ExpiryMarquee
             End If
         Catch
         Finally
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         End Try
 
         Return result
@@ -450,7 +450,7 @@ Public Class ExpiryMarquee
                 Timer1.Enabled = False
             End If
             rs.Close()
-            If CON1.State = 1 Then CON1.Close()
+            If CON1.State = ADODB.ObjectStateEnum.adStateOpen Then CON1.Close()
         End If
     End Sub
 
@@ -615,8 +615,8 @@ Public Class ExpiryMarquee
             ReportWorkerProgress(2, GetScrollDataCaption(resolvedMode))
             ' The connection is closed before the builders run, and each builder opens its own
             ' connection from jkconStr.
-            If rs.State = 1 Then rs.Close()
-            If CON1.State = 1 Then CON1.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+            If CON1.State = ADODB.ObjectStateEnum.adStateOpen Then CON1.Close()
             JK_extractExpMarqueeFile = False
             If scroll Then
 
@@ -671,8 +671,8 @@ Public Class ExpiryMarquee
                     JK_extractExpMarqueeFile = True
                     scnew = ScrollExpiryData()
                 End If
-                If rs.State = 1 Then rs.Close()
-                If CON1.State = 1 Then CON1.Close()
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+                If CON1.State = ADODB.ObjectStateEnum.adStateOpen Then CON1.Close()
                 ' The file is deleted and rewritten in full. currentMarqueeText is set at the same
                 ' time, and BindMarqueeToCurrentControl prefers it over the file.
                 If IO.File.Exists(jkpath) Then IO.File.Delete(jkpath)
@@ -816,8 +816,8 @@ Public Class ExpiryMarquee
             scnew.Append(l2)
         End If
 
-        If rs.State = 1 Then rs.Close()
-        If G_Con.State = 1 Then G_Con.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         Return scnew
     End Function
 
@@ -938,8 +938,8 @@ SkipOutstanding:
             s1.Append(s2)
         End If
 
-        If rs.State = 1 Then rs.Close()
-        If G_Con.State = 1 Then G_Con.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         Return s1
     End Function
 
@@ -1049,10 +1049,10 @@ SkipOutstanding:
             out1.Append(s1)
         End If
 
-        If rs.State = 1 Then rs.Close()
-        If rs1.State = 1 Then rs1.Close()
-        If rs2.State = 1 Then rs2.Close()
-        If G_Con.State = 1 Then G_Con.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
+        If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
+        If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         Return out1
     End Function
 
@@ -1098,7 +1098,7 @@ SkipOutstanding:
 
         Err.Clear()
 
-        If rs5.State = 1 Then
+        If rs5.State = ADODB.ObjectStateEnum.adStateOpen Then
             For Each fld As ADODB.Field In rs5.Fields
                 If UCase(fld.Name) = "QUANTITYFREE" Then
                     useQuantityFreeAtStock = True
@@ -1139,9 +1139,9 @@ SkipOutstanding:
                                           "WHERE hd.pno1 = p.pno1 AND h.invdate BETWEEN " & startDate & " AND " & endDate & ")"
 
         rs.Open(queryStr, G_Con, ADODB.CursorTypeEnum.adOpenStatic)
-        If rs.State <> 1 Then
-            If rs2.State = 1 Then rs2.Close()
-            If G_Con.State = 1 Then G_Con.Close()
+        If rs.State <> ADODB.ObjectStateEnum.adStateOpen Then
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
+            If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
             Return shortList
         End If
 
@@ -1171,9 +1171,9 @@ SkipOutstanding:
             shortList.Append(k)
             shortList.AppendLine()
             shortList.Append(k)
-            If rs2.State = 1 Then rs2.Close()
-            If rs.State = 1 Then rs.Close()
-            If G_Con.State = 1 Then G_Con.Close()
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+            If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
             Return shortList
         End If
 
@@ -1343,10 +1343,10 @@ SkipOutstanding:
                                 TryOpenRecordset(rsOpST, qtyQuery)
                             End If
 
-                            If rsOpST.State = 1 AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
+                            If rsOpST.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
                                 OpStk = CDbl(rsOpST.Fields("stockqty").Value)
                                 stockQtyFound = True
-                            ElseIf rsOpST.State <> 1 Then
+                            ElseIf rsOpST.State <> ADODB.ObjectStateEnum.adStateOpen Then
                                 Err.Clear()
                                 ' A failed query turns off quantityfree for the rest of this run, so
                                 ' later products use quantity only. A null sum for a product with no
@@ -1354,7 +1354,7 @@ SkipOutstanding:
                                 useQuantityFreeAtStock = False
                             End If
 
-                            If rsOpST.State = 1 Then rsOpST.Close()
+                            If rsOpST.State = ADODB.ObjectStateEnum.adStateOpen Then rsOpST.Close()
                         End If
 
                         If Not stockQtyFound Then
@@ -1365,7 +1365,7 @@ SkipOutstanding:
                                     TryOpenRecordset(rsOpST, qtyQuery)
                                 End If
 
-                                If rsOpST.State = 1 AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
+                                If rsOpST.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not IsDBNull(rsOpST.Fields("stockqty").Value) Then
                                     OpStk = CDbl(rsOpST.Fields("stockqty").Value)
                                     stockQtyFound = True
                                 Else
@@ -1373,7 +1373,7 @@ SkipOutstanding:
                                     stockQtyFound = False
                                 End If
 
-                                If rsOpST.State = 1 Then rsOpST.Close()
+                                If rsOpST.State = ADODB.ObjectStateEnum.adStateOpen Then rsOpST.Close()
                             End If
 
                             If Not stockQtyFound Then
@@ -1397,7 +1397,7 @@ SkipOutstanding:
                             End If
                         End If
 
-                        If rsOpST.State = 1 Then rsOpST.Close()
+                        If rsOpST.State = ADODB.ObjectStateEnum.adStateOpen Then rsOpST.Close()
 
                         ' Zero and fallback results are cached too, so each product is queried at
                         ' most once per run.
@@ -1420,13 +1420,13 @@ SkipOutstanding:
                             If companyNameByCode.ContainsKey(companyCodeFilter) Then
                                 compName = companyNameByCode(companyCodeFilter)
                             Else
-                                If rs1.State = 1 Then rs1.Close()  ' close any pending recordset before reuse
+                                If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()  ' close any pending recordset before reuse
                                 If Not String.IsNullOrWhiteSpace(companyCodeFilter) Then
                                     rs1.Open("select pname from party where pcode = " & companyCodeFilter, G_Con, ADODB.CursorTypeEnum.adOpenDynamic)
                                     If Not IsDBNull(rs1.Fields("pname").Value) Then
                                         compName = rs1.Fields("pname").Value
                                     End If
-                                    If rs1.State = 1 Then rs1.Close()
+                                    If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
                                 End If
 
                                 If Not companyNameByCode.ContainsKey(companyCodeFilter) Then
@@ -1444,7 +1444,7 @@ SkipOutstanding:
                         Else
                             Dim supplierLine As String = ""
 
-                            If rs3.State = 1 Then rs3.Close()
+                            If rs3.State = ADODB.ObjectStateEnum.adStateOpen Then rs3.Close()
                             ' Finds the latest receipt across posted transfer-ins and purchases,
                             ' newest sdate first; only the first row is used.
                             Dim supplierSql As String = "SELECT * FROM (" & _
@@ -1469,7 +1469,7 @@ SkipOutstanding:
                                 supplierLine = supplierLine & " Rec. No." & CStr(rs3.Fields("type").Value) & "-" & LTrim(CStr(rs3.Fields("sno").Value))
                                 supplierLine = supplierLine & " Rec. Dt." & Format(rs3.Fields("sdate").Value, "dd/MM/yy")
                             End If
-                            If rs3.State = 1 Then rs3.Close()
+                            If rs3.State = ADODB.ObjectStateEnum.adStateOpen Then rs3.Close()
 
                             If Not supplierByProduct.ContainsKey(currentProductRaw) Then
                                 supplierByProduct.Add(currentProductRaw, supplierLine)
@@ -1482,7 +1482,7 @@ SkipOutstanding:
                         Else
                             Dim mrpLine As String = ""
 
-                            If rs4.State = 1 Then rs4.Close()
+                            If rs4.State = ADODB.ObjectStateEnum.adStateOpen Then rs4.Close()
                             ' Rates come from the stock row with the highest pno2.
                             rs4.Open("select mrp,salerate,purchaserate,scheme,discount from stock where pno1 = " & stockFilterBase & " order by pno2 desc", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
                             If rs4.RecordCount > 0 Then
@@ -1493,7 +1493,7 @@ SkipOutstanding:
                                 mrpLine = mrpLine & " Scheme " & CStr(rs4.Fields("scheme").Value)
                                 mrpLine = mrpLine & " Dis. " & Format(rs4.Fields("discount").Value, "##0.00")
                             End If
-                            If rs4.State = 1 Then rs4.Close()
+                            If rs4.State = ADODB.ObjectStateEnum.adStateOpen Then rs4.Close()
 
                             If Not mrpByProduct.ContainsKey(currentProductRaw) Then
                                 mrpByProduct.Add(currentProductRaw, mrpLine)
@@ -1524,7 +1524,7 @@ SkipOutstanding:
 
                     ' MoveNext is not attempted on a closed recordset; the loop ends with a
                     ' progress note instead.
-                    If Not (rs.State = 1) Then
+                    If Not (rs.State = ADODB.ObjectStateEnum.adStateOpen) Then
                         ReportWorkerProgress(95, progressCaption & " stopped while advancing at " & l.ToString & " rows: recordset closed")
                         Exit While
                     End If
@@ -1565,13 +1565,13 @@ SkipOutstanding:
             shortList.Append(k)
         End If
 
-        If rs.State = 1 Then rs.Close()
-        If rs1.State = 1 Then rs1.Close()
-        If rs2.State = 1 Then rs2.Close()
-        If rs3.State = 1 Then rs3.Close()
-        If rs4.State = 1 Then rs4.Close()
-        If rs5.State = 1 Then rs5.Close()
-        If G_Con.State = 1 Then G_Con.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
+        If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
+        If rs3.State = ADODB.ObjectStateEnum.adStateOpen Then rs3.Close()
+        If rs4.State = ADODB.ObjectStateEnum.adStateOpen Then rs4.Close()
+        If rs5.State = ADODB.ObjectStateEnum.adStateOpen Then rs5.Close()
+        If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         Return shortList
     End Function
 
@@ -1635,7 +1635,7 @@ SkipOutstanding:
             o.Append(t2)
 
         End If
-        If rs1.State = 1 Then rs1.Close()
+        If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
         t2 = ""
         Dim Operator_No As String = ""
         rs2.Open("SELECT * FROM SpecialReminder ", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
@@ -1667,7 +1667,7 @@ SkipOutstanding:
                 rs2.MoveNext()
             End While
         End If
-        If rs2.State = 1 Then rs2.Close()
+        If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
         If Not Operator_No = "" Then
             rs1.Open("SELECT * FROM SpecialReminderDetail where OperatorNo in(" & Operator_No & ")" _
                 & " And Rdate >= #" & Mid(d1, 4, 2) & "-" & Mid(d1, 1, 2) & "-" _
@@ -1698,7 +1698,7 @@ SkipOutstanding:
                 o.Append(t2)
 
             End If
-            If rs1.State = 1 Then rs1.Close()
+            If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
         End If
 
         ' The company line is shown only when neither source produced any text.
@@ -1714,7 +1714,7 @@ SkipOutstanding:
             If Not IsDBNull(rs.Fields("city").Value) Then
                 k1 = k1 & "," & rs.Fields("city").Value & "."
             End If
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             j1 = j1 + Len(k1) * 200
             o.Append(k1)
             o.AppendLine()
@@ -1725,7 +1725,7 @@ SkipOutstanding:
             o.Append(k1)
         End If
 
-        If G_Con.State = 1 Then G_Con.Close()
+        If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         Return o
 
     End Function
@@ -1797,7 +1797,7 @@ SkipOutstanding:
             End If
 
             rs.Close()
-            If G_Con.State = 1 Then G_Con.Close()
+            If G_Con.State = ADODB.ObjectStateEnum.adStateOpen Then G_Con.Close()
         End If
     End Function
 
