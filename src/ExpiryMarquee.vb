@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.IO
 Imports System.ComponentModel
-Imports System.Drawing.Printing
 Imports System.Drawing
 Imports System.Globalization
 Imports System.Text
@@ -699,13 +698,11 @@ Public Class ExpiryMarquee
     Public Function ScrollExpiryData() As StringBuilder
         On Error Resume Next
         Dim i As Integer = 0
-        Dim j As Object
-        Dim l As Integer
         Dim l1 As Integer
         Dim l2 As String
         Dim s1 As String
         Dim s1_highlight As String = ""
-        Dim t1, t2, t3 As Date
+        Dim t1 As Date
         Dim scnew As StringBuilder = New StringBuilder
         If jkconStr = "" Then Return scnew
         G_Con = New ADODB.Connection
@@ -734,20 +731,17 @@ Public Class ExpiryMarquee
         ' Only month and year survive the format, so the lower bound falls on the first of the
         ' current month. Batches that expired earlier this month are still listed.
         t1 = Format(Now.Date, "MM/yyyy")
-        t2 = t1
-        t3 = datex1
 
         ' quantity >= 1/pack2 keeps batches holding at least one loose unit. A pack2 of 0 is
         ' treated as 1 to avoid division by zero; for example, pack2 = 10 lets a quantity of 0.1
         ' through.
         rs.Open("select stock.batchno,stock.expdate,stock.quantity,product.pname from stock inner join product on stock.pno1 = product.pno1 " _
                 & "where (stock.expdate between #" _
-                    & Mid(t2, 4, 2) & "-" & Mid(t2, 1, 2) & "-" & Mid(t2, 7, 4) & "# and #" _
-                    & Mid(t3, 4, 2) & "-" & Mid(t3, 1, 2) & "-" & Mid(t3, 7, 4) _
+                    & Mid(t1, 4, 2) & "-" & Mid(t1, 1, 2) & "-" & Mid(t1, 7, 4) & "# and #" _
+                    & Mid(datex1, 4, 2) & "-" & Mid(datex1, 1, 2) & "-" & Mid(datex1, 7, 4) _
                     & "# and quantity >= 1/iif(pack2=0,1,pack2)) " _
                 & "order by stock.expdate, product.pname", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
 
-        l = 0
         l2 = ""
         i = 0
         i = rs.RecordCount
@@ -755,8 +749,6 @@ Public Class ExpiryMarquee
         If i > 0 Then
             rs.MoveFirst()
             l2 = "Near Expiry Products :- "
-            l = l + Len("Near Expiry Products :- ")
-            j = 1
             While Not rs.EOF
                 s1 = " || "
                 If Not IsDBNull(rs.Fields("pname").Value) Then
@@ -772,8 +764,6 @@ Public Class ExpiryMarquee
                     s1 = s1 & " Qty.:" & LTrim(Format(rs.Fields("quantity").Value, "######0.00"))
                 End If
                 l2 = l2 & s1 & ".||"
-                l = l + Len(s1) + 1
-                l = l + Len(s1 & ".||") + 1
 
                 If s1_highlight = "" Then
                     s1_highlight = s1 & ". || "
@@ -823,7 +813,6 @@ Public Class ExpiryMarquee
 
     Public Function ScrollExpiryDataSalesOut() As StringBuilder
         On Error Resume Next
-        Dim i As Object
         Dim j As Object
         Dim k As Object
         Dim l As Object
@@ -831,13 +820,10 @@ Public Class ExpiryMarquee
         If jkconStr = "" Then Return s1
         G_Con = New ADODB.Connection
         G_Con.ConnectionString = jkconStr
-        jkconStr = jkconStr
         G_Con.Open()
 
-        Dim c As Integer
         Dim s2 As String
         Dim s1_highlight As String = ""
-        Dim progressCaption As String = GetScrollDataCaption(4)
         Dim OSAmt As Double
         Dim d2 As Date
         Dim rs As New ADODB.Recordset
@@ -849,11 +835,7 @@ Public Class ExpiryMarquee
         d2 = Format(Date.Now, "dd/MM/yyyy")
         Dim districtNameByNo As Dictionary(Of Integer, String) = LoadDistrictNameMap(G_Con)
 
-        ' Str(1) yields " 1" with a leading space, hence the trims; only parties of account type 1
-        ' are read.
-        rs.Open("select pcode,pname,partydistrict from party where accounttype =" & LTrim(RTrim(Str(1))) & " order by pname,pcode", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
-        i = 0
-        c = 0
+        rs.Open("select pcode,pname,partydistrict from party where accounttype = 1 order by pname,pcode", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
         s2 = ""
         j = 0
         j = rs.RecordCount
@@ -884,7 +866,6 @@ Public Class ExpiryMarquee
                     k = k & "Cur Bal.:" & Format(Val(OSAmt) * -1, "########0.00") & " Cr."
                 End If
                 s2 = s2 & k & ". || " & vbCrLf
-                c = c + Len(k & ". || " & vbCrLf) * 200
                 If s1_highlight = "" Then
                     s1_highlight = k & ". || "
                 End If
@@ -928,7 +909,6 @@ SkipOutstanding:
             If Not IsDBNull(rs.Fields("city").Value) Then
                 s2 = s2 & "," & rs.Fields("city").Value & "."
             End If
-            c = c + Len(s2) * 200
             s1.Append(s2)
             s1.AppendLine()
             s1.Append(s2)
@@ -954,7 +934,6 @@ SkipOutstanding:
         G_Con.ConnectionString = jkconStr
         G_Con.Open()
         Dim d1, d2 As Date
-        Dim totalLength As Integer
         Dim s1 As String
         Dim s1_highlight As String = ""
         Dim rs As New ADODB.Recordset
@@ -972,25 +951,20 @@ SkipOutstanding:
             End If
         End If
         d2 = Format(Date.Now.AddDays(+i), "dd/MM/yyyy")
-        Dim d11 As Date = d1
-        Dim d22 As Date = d2
-        Dim s11(0 To 7) As String
         rs = New ADODB.Recordset
         Dim s10 As String = "select purchase.invno,purchase.invdate,purchase.invamt,purchase.paid,purchase.duedate, party.pname" _
         & " from purchase inner join party on purchase.pcode = party.pcode where purchase.duedate" _
-        & " between #" & Mid(d11, 4, 2) & "-" & Mid(d11, 1, 2) & "-" _
-        & Mid(d11, 7, 4) & "# and #" & Mid(d22, 4, 2) & "-" & Mid(d22, 1, 2) & "-" & Mid(d22, 7, 4) _
+        & " between #" & Mid(d1, 4, 2) & "-" & Mid(d1, 1, 2) & "-" _
+        & Mid(d1, 7, 4) & "# and #" & Mid(d2, 4, 2) & "-" & Mid(d2, 1, 2) & "-" & Mid(d2, 7, 4) _
         & "# and invamt > paid order by purchase.pcode"
 
         rs.Open(s10, G_Con, ADODB.CursorTypeEnum.adOpenStatic)
-        totalLength = 0
         s1 = ""
         j = 0
         j = rs.RecordCount
         If j > 0 Then
             rs.MoveFirst()
             s1 = "Purchase Outstanding :"
-            totalLength = totalLength + Len("Purchase Outstanding :")
             While Not rs.EOF
                 k = " || "
                 If Not IsNothing(rs.Fields("pname").Value) Then
@@ -1014,7 +988,6 @@ SkipOutstanding:
                     k = k & " Due Date :" & UCase(Format(rs.Fields("duedate").Value, "dd/MM/yy"))
                 End If
                 s1 = s1 & k & ". || " & vbCrLf
-                totalLength = totalLength + Len(k & ". || " & vbCrLf) * 200
 
                 If s1_highlight = "" Then
                     s1_highlight = k & ". || "
@@ -1039,7 +1012,6 @@ SkipOutstanding:
             If Not IsDBNull(rs2.Fields("city").Value) Then
                 s1 = s1 & "," & rs2.Fields("city").Value & "."
             End If
-            totalLength = totalLength + Len(s1) * 200
             out1.Append(s1)
             out1.AppendLine()
             out1.Append(s1)
@@ -1058,11 +1030,8 @@ SkipOutstanding:
 
     Public Function ScrollDataShortListProdAll() As StringBuilder
         On Error Resume Next
-        Dim i As Object
-        Dim j As Object
         Dim k As Object
         Dim m As Object
-        Dim o As Object
         Dim shortList As New StringBuilder
         If jkconStr = "" Then Return shortList
         Dim SQLDate1 As Date
@@ -1073,7 +1042,6 @@ SkipOutstanding:
         Dim rs2 As New ADODB.Recordset
         Dim rs3 As New ADODB.Recordset
         Dim rs4 As New ADODB.Recordset
-        Dim s1 As String = ""
         Dim l As Integer = 0
         Dim l1 As Integer = 10
         Dim progressCaption As String = GetScrollDataCaption(4)
@@ -1145,13 +1113,10 @@ SkipOutstanding:
             Return shortList
         End If
 
-        i = 0
-
         If rs.BOF = False OrElse rs.EOF = False Then
             rs.MoveFirst()
             ReportWorkerProgress(5, progressCaption)
         Else
-            j = 0
             k = ""
             k = rs2.Fields("name").Value
             If Not IsDBNull(rs2.Fields("address1").Value) Then
@@ -1163,7 +1128,6 @@ SkipOutstanding:
             If Not IsDBNull(rs2.Fields("city").Value) Then
                 k = k & "," & rs2.Fields("city").Value & "."
             End If
-            j = j + (Len(k) + 1)
             shortList.Append(k)
             shortList.AppendLine()
             shortList.Append(k)
@@ -1177,15 +1141,10 @@ SkipOutstanding:
             Return shortList
         End If
 
-        o = 0
         k = 0
         m = ""
-        j = 0
-        s1 = ""
         If rs.BOF = False OrElse rs.EOF = False Then
             rs.MoveFirst()
-            s1 = "Short List Products :: "
-            j = j + (Len("Short List Products :: ") + 1)
             Dim stockFilterValues As New List(Of String)()
             Dim uniqueFilters As New HashSet(Of String)(StringComparer.Ordinal)
             Dim productRawValues As New Dictionary(Of String, String)(StringComparer.Ordinal)
@@ -1501,8 +1460,6 @@ SkipOutstanding:
                             k = k & mrpLine
                         End If
 
-                        s1 = s1 & k & ". || " & vbCrLf
-                        j = j + Len(k & ". || " & vbCrLf) + 1
                         If m = "" Then
                             m = k & ". || "
                         End If
@@ -1555,7 +1512,6 @@ SkipOutstanding:
             If Not IsDBNull(rs2.Fields("city").Value) Then
                 k = k & "," & rs2.Fields("city").Value & "."
             End If
-            j = j + (Len(k) + 1)
             shortList.Append(k)
             shortList.AppendLine()
             shortList.Append(k)
@@ -1586,18 +1542,14 @@ SkipOutstanding:
         G_Con = New ADODB.Connection
         G_Con.ConnectionString = jkconStr
 
-        jkconStr = jkconStr
         G_Con.Open()
 
         Dim d1 As Date
-        Dim j1 As Integer
         Dim k1 As String
         Dim t2 As String = ""
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
         Dim rs2 As New ADODB.Recordset
-
-        Dim s12(0 To 10) As String
 
         d1 = Format(Date.Now, "dd/MM/yyyy")
 
@@ -1607,7 +1559,6 @@ SkipOutstanding:
         & "Meeting left join party on Meeting.pcode = party.pcode Where Meeting.[Continue]= true " _
         & "And mdate >= #" & Mid(d1, 4, 2) & "-" & Mid(d1, 1, 2) & "-" _
         & Mid(d1, 7, 4) & "# order by party.pname ", G_Con, ADODB.CursorTypeEnum.adOpenStatic)
-        j1 = 0
         k1 = ""
         m = 0
         m = rs1.RecordCount
@@ -1620,7 +1571,6 @@ SkipOutstanding:
                 n = n & "Rem. Date :" & Format(rs1.Fields("mdate").Value, "dd/MM/yy") & "  "
                 n = n & "Contact No. :" & LTrim(RTrim(rs1.Fields("phone1").Value)) & "  "
                 k1 = k1 & n & ". || " & vbCrLf
-                j1 = j1 + (Len(n) * 200)
                 If t2 = "" Then
                     t2 = n & ". || "
                 End If
@@ -1683,7 +1633,6 @@ SkipOutstanding:
                     n = n & "Rem. Date :" & Format(rs1.Fields("RDate").Value, "dd/MM/yy") & "  "
                     n = n & "Contact No. :" & LTrim(RTrim(rs1.Fields("ContactNo").Value)) & "  "
                     k1 = k1 & n & ". || "
-                    j1 = j1 + (Len(n) * 200)
                     If t2 = "" Then
                         t2 = n & ". || "
                     End If
@@ -1715,7 +1664,6 @@ SkipOutstanding:
                 k1 = k1 & "," & rs.Fields("city").Value & "."
             End If
             If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
-            j1 = j1 + Len(k1) * 200
             o.Append(k1)
             o.AppendLine()
             o.Append(k1)

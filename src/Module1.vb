@@ -13,7 +13,6 @@ Module Module1
     Public jkpath As String
     Public jkLoginOperator As String
     Public ActiveExpiryMarquee As ExpiryMarquee
-    Public ReadOnly MarqueeWorkSyncRoot As New Object()
 
     ''' <summary>
     ''' Looks up a column by name, ignoring case, and returns False instead of raising an error when
@@ -176,7 +175,6 @@ Module Module1
         ' With Resume Next, errors raised here do not reach the caller. A failed query does not
         ' stop the function from returning a value.
         On Error Resume Next
-        Dim strsql As String
         Dim Rs As New ADODB.Recordset
         Dim rs2 As New ADODB.Recordset
         Dim rs3 As New ADODB.Recordset
@@ -203,52 +201,36 @@ Module Module1
         Dim rstemp As New ADODB.Recordset
         Dim ypp As Date
         Dim ypp2 As Date
-        Dim totrec As Double
         Dim byear As Double
         Dim pym As Double
         Dim rcs As Double
         Dim pcs As Double
-        Dim scs As Double
         Dim pym1 As Double
         Dim pym2 As Double
         Dim pym3 As Double
         Dim pym4 As Double
         Dim pym5 As Double
         Dim pym6 As Double
-        Dim balwithouttax As Double
         Dim dropening As Double
         Dim purreturn As Double
         Dim salereturn As Double
         Dim purreturn1 As Double
-        Dim salereturn1 As Double
-        Dim bc As Long
-        Dim jf1 As String
-        Dim jf2 As String
-        Dim opstore As Double
-        Dim jf As String
         Dim cropening As Double = 0
         Dim JKcon As ADODB.Connection
         Dim mtot As Double
         Dim mtot1 As Double
         Dim mtot2 As Double
         Dim mtot3 As Double
-        Dim mtot4 As Double
-        Dim mtot5 As Double
         Dim mtot6 As Double
-        Dim mtot7 As Double
         Dim mtot8 As Double
         Dim mtot9 As Double
         Dim mtot10 As Double
         Dim mtot11 As Double
         Dim mtot12 As Double
         Dim jkbalance As Double
-        opstore = 0
         cropening = 0
-        jf = ""
         pcs = 0
         rcs = 0
-        scs = 0
-        balwithouttax = 0
         pym = 0
         pym1 = 0
         pym2 = 0
@@ -257,14 +239,10 @@ Module Module1
         pym5 = 0
         pym6 = 0
         mtot = 0
-        mtot = 0
         mtot1 = 0
         mtot3 = 0
         mtot2 = 0
-        mtot4 = 0
-        mtot5 = 0
         mtot6 = 0
-        mtot7 = 0
         mtot8 = 0
         mtot9 = 0
         mtot10 = 0
@@ -589,9 +567,7 @@ Module Module1
         Dim Str2 As Object
         Dim Str4 As Object
         Dim Str5 As Object
-        Dim Str5r As Object
         Dim Str6 As Object
-        Dim Str6r As Object
         Dim Str7 As Object
         Dim Str7r As Object
         Dim Str8 As Object
@@ -607,9 +583,7 @@ Module Module1
         Dim Str16 As Object
         Dim Str17 As Object
         Dim Str18 As Object
-        Dim Str18r As Object
         Dim Str19 As Object
-        Dim Strby As Object
         Dim BATCHCODE As String
         Dim supl As Double
         Dim ypp2 As Date
