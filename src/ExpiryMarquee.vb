@@ -827,7 +827,7 @@ Public Class ExpiryMarquee
         Dim OSAmt As Double
         Dim d2 As Date
         Dim rs As New ADODB.Recordset
-        Dim OSCounter As Integer
+        Dim OSPartyCode As Integer
         Dim processedCount As Integer = 0
         Dim lastReportedPercent As Integer = -1
         Dim ReportEvery As Integer = 10
@@ -845,7 +845,7 @@ Public Class ExpiryMarquee
             While Not rs.EOF
                 OSAmt = 0
                 k = " || "
-                OSCounter = rs.Fields("pcode").Value
+                OSPartyCode = rs.Fields("pcode").Value
                 l = " "
                 If Not IsDBNull(rs.Fields("partydistrict").Value) Then
                     Dim districtNo As Integer = Val(rs.Fields("partydistrict").Value)
@@ -855,10 +855,10 @@ Public Class ExpiryMarquee
                 End If
                 ' Positive balances show as Dr., negative ones as Cr. with the sign removed. Zero
                 ' balances skip the text but still count toward progress.
-                OSAmt = ReturnBalance(OSCounter, d2)
+                OSAmt = ReturnBalance(OSPartyCode, d2)
                 If OSAmt = 0 Then GoTo SkipOutstanding
                 k = k & "Party Name :" & LTrim(RTrim(rs.Fields("pname").Value)) & " "
-                k = k & "Party Code :" & OSCounter.ToString & " "
+                k = k & "Party Code :" & OSPartyCode.ToString & " "
                 k = k & "Head Qtr.:" & l & "  "
                 If OSAmt > 0 Then
                     k = k & "Cur Bal.:" & Format(Val(OSAmt), "########0.00") & " Dr."
