@@ -181,7 +181,9 @@ Public Class MarqueeTests
             Assert.True(WaitFor(Function() box.Text.StartsWith(" || Paracetamol Batch :B1"), 8))
             ' Timer2 ticks 2 s after the run and hands over to Timer1.
             WaitFor(Function() False, 3)
-            Assert.False(states.Last())
+            ' Timer3 starts the worker on a pool thread, so its last progress report and its
+            ' completion reach the handler in no fixed order; busy=False shows the run completed.
+            Assert.Contains(False, states)
             Assert.True(timer1.Enabled)
             Assert.Equal(5 * 60000.0, timer1.Interval)
             marquee.ProcessClose()
